@@ -50,9 +50,9 @@ Namespace HID_SICL
             devPath = sensorPaths(id - 1)
             Dim sensor As Dictionary(Of String, String) = ReadSensor(devPath)
             Dim model As String = Nothing
-            If Not sensor.TryGetValue("persona.model", model) Then sensor.TryGetValue("model", model)
-            name = If(model, "").Split(","c)(0)
-            Short.TryParse(If(sensor.ContainsKey("type"), sensor("type"), ""), type)
+            If Not sensor.TryGetValue("persona.model", model) Then model = sensor("model")
+            name = model.Split(","c)(0)
+            type = CShort(sensor("type"))
             Return True
         End Function
 
