@@ -55,8 +55,8 @@ Partial Class frmPersonaAssistant
         Me.txtDefVID = New System.Windows.Forms.TextBox()
         Me.txtDefMfg = New System.Windows.Forms.TextBox()
         Me.GroupBox2 = New System.Windows.Forms.GroupBox()
-        Me.txtPerfsPID = New System.Windows.Forms.TextBox()
-        Me.txtPerfsVID = New System.Windows.Forms.TextBox()
+        Me.txtPersPID = New System.Windows.Forms.TextBox()
+        Me.txtPersVID = New System.Windows.Forms.TextBox()
         Me.TextBox1 = New System.Windows.Forms.TextBox()
         Me.txtPersMfg = New System.Windows.Forms.TextBox()
         Me.txtPersSN = New System.Windows.Forms.TextBox()
@@ -372,9 +372,9 @@ Partial Class frmPersonaAssistant
         'GroupBox2
         '
         Me.GroupBox2.Controls.Add(Me.Label11)
-        Me.GroupBox2.Controls.Add(Me.txtPerfsPID)
+        Me.GroupBox2.Controls.Add(Me.txtPersPID)
         Me.GroupBox2.Controls.Add(Me.Label12)
-        Me.GroupBox2.Controls.Add(Me.txtPerfsVID)
+        Me.GroupBox2.Controls.Add(Me.txtPersVID)
         Me.GroupBox2.Controls.Add(Me.TextBox1)
         Me.GroupBox2.Controls.Add(Me.cmdClearPersona)
         Me.GroupBox2.Controls.Add(Me.cmdSetPersona)
@@ -394,23 +394,23 @@ Partial Class frmPersonaAssistant
         Me.GroupBox2.TabStop = False
         Me.GroupBox2.Text = "Custom Persona Settings"
         '
-        'txtPerfsPID
+        'txtPersPID
         '
-        Me.txtPerfsPID.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.txtPerfsPID.Location = New System.Drawing.Point(316, 127)
-        Me.txtPerfsPID.MaxLength = 32
-        Me.txtPerfsPID.Name = "txtPerfsPID"
-        Me.txtPerfsPID.Size = New System.Drawing.Size(82, 20)
-        Me.txtPerfsPID.TabIndex = 15
+        Me.txtPersPID.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.txtPersPID.Location = New System.Drawing.Point(316, 127)
+        Me.txtPersPID.MaxLength = 32
+        Me.txtPersPID.Name = "txtPersPID"
+        Me.txtPersPID.Size = New System.Drawing.Size(82, 20)
+        Me.txtPersPID.TabIndex = 15
         '
-        'txtPerfsVID
+        'txtPersVID
         '
-        Me.txtPerfsVID.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.txtPerfsVID.Location = New System.Drawing.Point(132, 127)
-        Me.txtPerfsVID.MaxLength = 32
-        Me.txtPerfsVID.Name = "txtPerfsVID"
-        Me.txtPerfsVID.Size = New System.Drawing.Size(82, 20)
-        Me.txtPerfsVID.TabIndex = 13
+        Me.txtPersVID.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.txtPersVID.Location = New System.Drawing.Point(132, 127)
+        Me.txtPersVID.MaxLength = 32
+        Me.txtPersVID.Name = "txtPersVID"
+        Me.txtPersVID.Size = New System.Drawing.Size(82, 20)
+        Me.txtPersVID.TabIndex = 13
         '
         'TextBox1
         '
@@ -511,7 +511,7 @@ Partial Class frmPersonaAssistant
     Friend WithEvents Label10 As Label
     Friend WithEvents txtDefPID As TextBox
     Friend WithEvents Label11 As Label
-    Friend WithEvents txtPerfsPID As TextBox
+    Friend WithEvents txtPersPID As TextBox
     Friend WithEvents Label12 As Label
-    Friend WithEvents txtPerfsVID As TextBox
+    Friend WithEvents txtPersVID As TextBox
 End Class

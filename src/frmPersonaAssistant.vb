@@ -212,8 +212,8 @@ Public Class frmPersonaAssistant
         txtPersModel.Text = Nothing
         txtPersSN.Text = Nothing
         txtPersFW.Text = Nothing
-        txtPerfsPID.Text = Nothing
-        txtPerfsVID.Text = Nothing
+        txtPersPID.Text = Nothing
+        txtPersVID.Text = Nothing
 
     End Sub
 
@@ -319,9 +319,9 @@ Public Class frmPersonaAssistant
             txtPersModel.Text = strings(0)
             txtPersSN.Text = strings(1)
             txtPersFW.Text = strings(2)
-            txtPerfsVID.Text = strings(3)
+            txtPersVID.Text = strings(3)
             ' The proposed custom PID is the factory PID plus one, e.g. 100 becomes 101.
-            txtPerfsPID.Text = CStr(Int32.Parse(strings(4)) + 1)
+            txtPersPID.Text = CStr(Int32.Parse(strings(4)) + 1)
         End If
     End Sub
 
@@ -389,7 +389,7 @@ Public Class frmPersonaAssistant
 
         ' Decimal only, so a hex entry such as 0x1A fails to parse. A negative value parses and is
         ' then caught by the range check.
-        If Not Integer.TryParse(txtPerfsVID.Text.ToString, _vid) Or Not Integer.TryParse(txtPerfsPID.Text.ToString, _pid) Then
+        If Not Integer.TryParse(txtPersVID.Text.ToString, _vid) Or Not Integer.TryParse(txtPersPID.Text.ToString, _pid) Then
             MessageBox.Show("Please ensure custom VID and PID are in numbers, Range:(0 - 65535)", "Input Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         ElseIf ((_vid >= 0 And _vid <= 65535) = False) Or ((_pid >= 0 And _pid <= 65535) = False) Then
@@ -422,7 +422,7 @@ Public Class frmPersonaAssistant
         ' Strings are quoted and VID/PID sent bare, e.g. with model M1, SN S1, FW 1.0, VID 1234,
         ' PID 101 the text after the command is "M1","S1","1.0",1234,101. A '"' in a field would
         ' break the quoting, which validation prevents.
-        Dim cmd As String = cmds(COMMANDS.SET_PERSONA_MODEL_INFO) + " """ + txtPersModel.Text + """,""" + txtPersSN.Text + """,""" + txtPersFW.Text + """," + txtPerfsVID.Text + "," + txtPerfsPID.Text
+        Dim cmd As String = cmds(COMMANDS.SET_PERSONA_MODEL_INFO) + " """ + txtPersModel.Text + """,""" + txtPersSN.Text + """,""" + txtPersFW.Text + """," + txtPersVID.Text + "," + txtPersPID.Text
 
         ifcSICL.iwrite(devIdx, cmd, cmd.Length, 0, bytesSent)
 

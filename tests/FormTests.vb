@@ -106,7 +106,7 @@ Public Class FormTests
         Assert.Equal({"Acme Sensors", "PWR-6GHZ", "1001", "0.99.158", "1234", "100"},
                      {form.txtDefMfg.Text, form.txtDefModel.Text, form.txtDefSN.Text, form.txtDefFW.Text, form.txtDefVID.Text, form.txtDefPID.Text})
         Assert.Equal({"Acme Sensors", "PWR-6GHZ", "1001", "0.99.158", "1234", "101"},
-                     {form.txtPersMfg.Text, form.txtPersModel.Text, form.txtPersSN.Text, form.txtPersFW.Text, form.txtPerfsVID.Text, form.txtPerfsPID.Text})
+                     {form.txtPersMfg.Text, form.txtPersModel.Text, form.txtPersSN.Text, form.txtPersFW.Text, form.txtPersVID.Text, form.txtPersPID.Text})
         Assert.True(form.cmdSetPersona.Enabled AndAlso form.cmdClearPersona.Enabled)
     End Sub
 
@@ -185,11 +185,11 @@ Public Class FormTests
     <InlineData("txtPersSN", "S1 ", "Please check your inputs")>
     <InlineData("txtPersFW", "1#0", "Please check your inputs")>
     <InlineData("txtPersFW", "1*0", "Please check your inputs")>
-    <InlineData("txtPerfsVID", "0x1A", "Please ensure custom VID and PID are in numbers")>
-    <InlineData("txtPerfsPID", "65536", "Please ensure custom VID and PID are in range")>
-    <InlineData("txtPerfsVID", "-1", "Please ensure custom VID and PID are in range")>
-    <InlineData("txtPerfsPID", "5592", "Please ensure custom VID is not 6669")>
-    <InlineData("txtPerfsPID", "24560", "Please ensure custom VID is not 6669")>
+    <InlineData("txtPersVID", "0x1A", "Please ensure custom VID and PID are in numbers")>
+    <InlineData("txtPersPID", "65536", "Please ensure custom VID and PID are in range")>
+    <InlineData("txtPersVID", "-1", "Please ensure custom VID and PID are in range")>
+    <InlineData("txtPersPID", "5592", "Please ensure custom VID is not 6669")>
+    <InlineData("txtPersPID", "24560", "Please ensure custom VID is not 6669")>
     Public Sub SetRefusesInvalidInputAndSendsNothing(field As String, value As String, message As String)
         AddSensor("a", "1.0.0", "PWR-6GHZ,1001,1.0.0,6669,100")
         Start()
