@@ -115,11 +115,11 @@ Public Class frmPersonaAssistant
     End Sub
 
 
-    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmPersonaAssistant_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ifcSICL.iclose()
     End Sub
 
-    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmPersonaAssistant_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         PopulateIcon(Me)
 
         ifcSICL = New HID_SICL.HID_SICL.HID_SICL
@@ -441,7 +441,7 @@ Public Class frmPersonaAssistant
 
     End Sub
 
-    Private Sub cmdUpdatePersona_Click(sender As Object, e As EventArgs) Handles cmdSetPersona.Click
+    Private Sub cmdSetPersona_Click(sender As Object, e As EventArgs) Handles cmdSetPersona.Click
         If (IDIsValid() = True) Then
 
             If (AllPersonaStringsAreValid() = True) Then
