@@ -167,11 +167,11 @@ Public Class frmPersonaAssistant
 
     Private Sub cboDeviceList_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboDeviceList.SelectedIndexChanged
         If cboDeviceList.Items.Count > 0 AndAlso cboDeviceList.SelectedIndex >= 0 Then
-            Dim Temp As String() = cboDeviceList.SelectedItem.ToString.Split(",")
+            Dim fields As String() = cboDeviceList.SelectedItem.ToString.Split(",")
             ' Item text is "index, name, type, serial" as built in cmdRefreshList_Click, so field
             ' 0 is the 1-based device number and field 3 is passed to iread_path as the path.
-            devIdx = Temp(LBound(Temp))
-            devPath = Temp(3).Trim
+            devIdx = fields(LBound(fields))
+            devPath = fields(3).Trim
 
             CheckVersionInfo()
             ' Defaults are read only after the version check passes. On failure Set and Clear are
