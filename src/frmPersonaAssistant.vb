@@ -389,7 +389,7 @@ Public Class frmPersonaAssistant
 
         ' Decimal only, so a hex entry such as 0x1A fails to parse. A negative value parses and is
         ' then caught by the range check.
-        If Not Integer.TryParse(txtPersVID.Text.ToString, _vid) Or Not Integer.TryParse(txtPersPID.Text.ToString, _pid) Then
+        If Not Integer.TryParse(txtPersVID.Text, _vid) Or Not Integer.TryParse(txtPersPID.Text, _pid) Then
             MessageBox.Show("Please ensure custom VID and PID are in numbers, Range:(0 - 65535)", "Input Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         ElseIf ((_vid >= 0 And _vid <= 65535) = False) Or ((_pid >= 0 And _pid <= 65535) = False) Then
@@ -406,9 +406,6 @@ Public Class frmPersonaAssistant
     End Function
 
     Private Sub SetPersonaMfgInfo()
-        Dim dataRead As String = StrDup(65535, " "c)
-        Dim bufSize As Integer = 65535
-        Dim retSize As Integer = 0
         Dim cmd As String = cmds(COMMANDS.SET_PERSONA_MANUFACTURER_INFO) + " " + """" + txtPersMfg.Text + """"
 
         ifcSICL.iwrite(devIdx, cmd, cmd.Length, 0, bytesSent)
@@ -416,9 +413,6 @@ Public Class frmPersonaAssistant
     End Sub
 
     Private Sub SetPersonaModelInfo()
-        Dim dataRead As String = StrDup(65535, " "c)
-        Dim bufSize As Integer = 65535
-        Dim retSize As Integer = 0
         ' Strings are quoted and VID/PID sent bare, e.g. with model M1, SN S1, FW 1.0, VID 1234,
         ' PID 101 the text after the command is "M1","S1","1.0",1234,101. A '"' in a field would
         ' break the quoting, which validation prevents.
@@ -429,9 +423,6 @@ Public Class frmPersonaAssistant
     End Sub
 
     Private Sub RebootSelectedSensor()
-        Dim dataRead As String = StrDup(65535, " "c)
-        Dim bufSize As Integer = 65535
-        Dim retSize As Integer = 0
 
         'use SICL to reboot, this way name of sensor reflects it was changed
         ifcSICL.iwrite(devIdx, cmds(COMMANDS.COLD_BOOT), cmds(COMMANDS.COLD_BOOT).Length, 0, bytesSent)
@@ -459,10 +450,6 @@ Public Class frmPersonaAssistant
 
     Private Sub cmdClearPersona_Click(sender As Object, e As EventArgs) Handles cmdClearPersona.Click
 
-        Dim dataRead As String = StrDup(65535, " "c)
-        Dim bufSize As Integer = 65535
-        Dim retSize As Integer = 0
-
         If IDIsValid() = True Then
 
             If MessageBox.Show("The persona of the currently selected sensor will be reset to factory values", "Persona Assistant", MessageBoxButtons.OKCancel) = Windows.Forms.DialogResult.OK Then
@@ -477,10 +464,6 @@ Public Class frmPersonaAssistant
     End Sub
 
     Private Sub cmdID_Click(sender As Object, e As EventArgs) Handles cmdID.Click
-
-        Dim dataRead As String = StrDup(65535, " "c)
-        Dim bufSize As Integer = 65535
-        Dim retSize As Integer = 0
 
         If IDIsValid() = True Then
             ifcSICL.iwrite(devIdx, cmds(COMMANDS.BLINK), cmds(COMMANDS.BLINK).Length, 0, bytesSent)
